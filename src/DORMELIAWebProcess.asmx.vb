@@ -151,7 +151,10 @@ Public Class DORMELIAWebProcess
 
         For intIndex = 0 To dtInbox.Rows.Count - 1
             If strTransit = "" Then
+                intLoop1 = 0
+                intLoop2 = 0
                 For intLoop3 = 0 To dtInbox.Rows.Count - 1
+                    If Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc"))
                     intLoop1 += 1
                     If Convert.ToInt32(dtInbox.Rows(intLoop3).Item("tasknotice")) > 0 Then
@@ -174,7 +177,10 @@ Public Class DORMELIAWebProcess
 
             If strTransit <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then
 
+                intLoop1 = 0
+                intLoop2 = 0
                 For intLoop3 = 0 To dtInbox.Rows.Count - 1
+                    If Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc"))
                     intLoop1 += 1
                     If Convert.ToInt32(dtInbox.Rows(intLoop3).Item("tasknotice")) > 0 Then
@@ -202,7 +208,9 @@ Public Class DORMELIAWebProcess
 
         For intIndex = 0 To dtOutbox.Rows.Count - 1
             If strTransit = "" Then
+                intLoop1 = 0
                 For intLoop3 = 0 To dtOutbox.Rows.Count - 1
+                    If Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc"))
                     intLoop1 += 1
                 Next
@@ -214,7 +222,9 @@ Public Class DORMELIAWebProcess
 
             If strTransit <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then
 
+                intLoop1 = 0
                 For intLoop3 = 0 To dtOutbox.Rows.Count - 1
+                    If Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc"))
                     intLoop1 += 1
                 Next
