@@ -22,7 +22,7 @@ dotnet build src/AldeRix.vbproj -nologo -v q
 dotnet build stubs/TdsServer/TdsServer.vbproj -nologo -v q -o "$RUN/tds"
 
 # Stops what an earlier run started, by the pid file it left.
-stop() { [ -f "$RUN/$1.pid" ] && kill "$(cat "$RUN/$1.pid")" 2>/dev/null; rm -f "$RUN/$1.pid"; sleep 1; }
+stop() { [ -f "$RUN/$1.pid" ] && kill "$(cat "$RUN/$1.pid")" 2>/dev/null || true; rm -f "$RUN/$1.pid"; sleep 1; }
 
 # PostgreSQL, a role for this user and the service's database with the stand-in's T-SQL and the schema.
 pg_ctlcluster 15 main status >/dev/null || pg_ctlcluster 15 main start
@@ -76,7 +76,7 @@ echo $! >"$RUN/tds.pid"
 stop fastcgi
 setsid fastcgi-mono-server4 --socket=tcp:127.0.0.1:9000 --applications=/:"$ROOT/src" >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
-[ -f "$RUN/nginx.pid" ] && nginx -p "$RUN" -c "$ROOT/nginx.conf" -s stop 2>/dev/null; sleep 1
+[ -f "$RUN/nginx.pid" ] && nginx -p "$RUN" -c "$ROOT/nginx.conf" -s stop 2>/dev/null || true; sleep 1
 nginx -p "$RUN" -c "$ROOT/nginx.conf"
 
 for i in $(seq 60); do
