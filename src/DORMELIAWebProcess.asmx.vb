@@ -78,7 +78,7 @@ Public Class DORMELIAWebProcess
         dtDatatable.Columns.Add(New DataColumn("errormessage", GetType(String)))
         drDatarow = dtDatatable.NewRow()
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
 
         Try
             cnConnection1.Open()
@@ -305,7 +305,8 @@ Public Class DORMELIAWebProcess
                               ByVal strDatabase As String, _
                               ByVal strLoginUserCode As String) As DataTable
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strSqlCmd As String = ""
@@ -330,7 +331,8 @@ Public Class DORMELIAWebProcess
                                ByVal strDatabase As String, _
                                ByVal strLoginUserCode As String) As DataTable
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strSqlCmd As String = ""
@@ -354,7 +356,8 @@ Public Class DORMELIAWebProcess
                                 ByVal strDatabase As String, _
                                  ByVal strLoginUserCode As String) As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strSqlCmd As String = ""
@@ -382,7 +385,8 @@ Public Class DORMELIAWebProcess
                                           ByVal strDatabase As String, _
                                           ByVal strAcctno As String, _
                                           ByVal strCompcode As String) As String
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim dblAmount As Double
@@ -517,7 +521,8 @@ Public Class DORMELIAWebProcess
         Dim strDateFrom, strDateEnd, strEmployee As String
         Dim strSqlCmd As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         strDateFrom = DateAndTime.Now.ToString("MM/dd/yyyy")
@@ -561,7 +566,8 @@ Public Class DORMELIAWebProcess
 
         Dim strSqlCmd As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         strSqlCmd = ""
@@ -582,7 +588,8 @@ Public Class DORMELIAWebProcess
                                               ByVal strDatabase As String, _
                                               ByVal strCompcodeAP As String) As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strBankBalance, strAllmsg As String
@@ -633,7 +640,8 @@ Public Class DORMELIAWebProcess
         Dim strSqlCmd, strAllmsg As String
         Dim strBankBalance, strTable, strDept As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         strBankBalance = ""
@@ -714,7 +722,8 @@ Public Class DORMELIAWebProcess
                                          ByVal strDeptCode As String, _
                                          ByVal strCompCode As String) As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strAllmsg, strSqlCmd, strBankBalance As String
@@ -792,7 +801,8 @@ Public Class DORMELIAWebProcess
                                       ByVal strDatabase As String, _
                                       ByVal strFilterset As String, _
                                       ByVal strDeptCode As String) As String
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         Dim strAllmsg, strSqlCmd, strBankBalance As String
@@ -848,7 +858,8 @@ Public Class DORMELIAWebProcess
         Dim strSqlCmd, strAllmsg As String
         Dim strBankBalance, strTable, strDept As String
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1.Close()
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
         strBankBalance = ""
@@ -981,7 +992,7 @@ Public Class DORMELIAWebProcess
         dtDatatable.Columns.Add(New DataColumn("errormessage", GetType(String)))
         drDatarow = dtDatatable.NewRow()
 
-        cnConnection1 = New SqlConnection("server=" & strServerName & "\" & strServer & ";database=" & strDatabase & ";Integrated Security=SSPI;Connect Timeout=300")
+        cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
 
         Try
             cnConnection1.Open()
@@ -1310,5 +1321,10 @@ Public Class DORMELIAWebProcess
         Return CStr(itemdscp)
 
     End Function
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso cnConnection1 IsNot Nothing Then cnConnection1.Close()
+        MyBase.Dispose(disposing)
+    End Sub
 
 End Class
