@@ -440,7 +440,7 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            Return "0"
+            dblAmount = 0
         Else
             dblAmount = Convert.ToDouble(dtDatatable.Rows(0).Item("amount"))
         End If
@@ -1093,14 +1093,18 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            drDatarow.Item("errormessage") = "error"
-            drDatarow.Table.Rows.Add(drDatarow)
-            Return drDatarow.Table
+            dblAmount = 0
         Else
             dblAmount = Convert.ToDouble(dtDatatable.Rows(0).Item("amount"))
         End If
 
         strCommenceDate = subTableInfo("accompcode", "compcode=N'" & Replace(strCompcode, "'", "''") & "'", "glcommence", cnConnection1)
+
+        If strCommenceDate = "" Then
+            drDatarow.Item("errormessage") = "error"
+            drDatarow.Table.Rows.Add(drDatarow)
+            Return drDatarow.Table
+        End If
 
         strTablea = ""
         strGLApp = ""
@@ -1185,7 +1189,7 @@ Public Class DORMELIAWebProcess
         Dim AmtI, amtH, amtF As Decimal
         Dim docno As String = ""
 
-        strDateAcct = (Convert.ToDateTime(strDateBegin)).ToString("dd/MM/yyyy")
+        strDateAcct = DateBegin.ToString("dd/MM/yyyy")
 
         If dblAmount > 0 Then
             amtH = CDec(dblAmount)

@@ -52,10 +52,11 @@ Public Class DORMELIAWebProcessTests
             {"strproductseries", strProductSeries}, {"strdeptcode", "D1"}, {"strcompcode", "C1"}, {"strFiltersetPC", ""}, {"strFiltersetTS", ""}, {"strFiltersetSI", ""}})
     End Function
 
-    Shared Function CashBank(ByVal strKey As String, ByVal strCompcode As String, Optional ByVal strDatabase As String = "alderix") As List(Of String)
+    Shared Function CashBank(ByVal strKey As String, ByVal strCompcode As String, Optional ByVal strDatabase As String = "alderix",
+                             Optional ByVal strDateBegin As String = "03/01/2025") As List(Of String)
         Return Post("CashBank", New Dictionary(Of String, String) From {
             {"strServer", "SQLEXPRESS"}, {"strDatabase", strDatabase}, {"strRequestKey", strKey}, {"strAcctno", "1000"},
-            {"strCompcode", strCompcode}, {"strDateBegin", "03/01/2025"}})
+            {"strCompcode", strCompcode}, {"strDateBegin", strDateBegin}})
     End Function
 
     <Fact>
@@ -95,7 +96,14 @@ Public Class DORMELIAWebProcessTests
     End Sub
 
     <Fact>
-    Public Sub CashBank_WithoutEarlierEntriesAnswersError()
+    Public Sub CashBank_WithoutEarlierEntriesStartsFromZero()
+        Assert.Equal(New String() {"01/02/2025|BALANCE B/F|0|0|0", "15/02/2025|JV001|500|0|500", "20/02/2025|OR6|100|0|600"},
+            CashBank(NewKey(), "C1", strDateBegin:="02/01/2025"))
+        Assert.Contains("cashbank||0|25|0", Dashboard(NewKey(), "SO", "1100", "C1", "", ""))
+    End Sub
+
+    <Fact>
+    Public Sub CashBank_WithoutCommencementDateAnswersError()
         Assert.Equal(New String() {"error"}, CashBank(NewKey(), "C9"))
     End Sub
 

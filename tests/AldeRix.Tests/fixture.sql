@@ -8,7 +8,7 @@ INSERT INTO messagelog VALUES (1, 1, 'hello'), (2, 4, 'read already'), (3, 3, ''
 INSERT INTO messageread VALUES (2, 'U1');
 INSERT INTO sysmenu VALUES ('STK', 1), ('redpm', 0);
 INSERT INTO accompcode VALUES ('C1', '2025-01-01');
-INSERT INTO glcode VALUES ('ORX', 'D1', 'stk', 'C1', '1000', ''), ('ORY', 'D1', 'stk', 'C1', '', '1000');
+INSERT INTO glcode VALUES ('ORX', 'D1', 'stk', 'C1', '1000', ''), ('ORY', 'D1', 'stk', 'C1', '', '1000'), ('JVZ', 'D1', 'stk', 'C1', '1100', '');
 INSERT INTO gltrnxmain (source, compcode, acctno, acctlink, docno, amount, balance, dateacct) VALUES
   ('GL', 'C1', '1000', 0, 'JV001', 500, 0, '2025-02-15'), ('GL', 'C1', '1000', 0, 'OR001', 200, 0, '2025-03-05'),
   ('GL', 'C1', '1000', 0, 'PV001', -50, 0, '2025-03-20'), ('GL', 'C1', '1000', 0, 'JV002', 9, 0, '2025-04-02'),
@@ -16,7 +16,8 @@ INSERT INTO gltrnxmain (source, compcode, acctno, acctlink, docno, amount, balan
   ('AR', 'C1', 'R1', 3, 'IV001', 400, 400, '2025-03-01'), ('AR', 'C1', 'R1', 3, 'IV002', 100, 60, '2025-03-02');
 INSERT INTO stktrnxmain (glcode, deptcode, compcode, docno, partyid, amount, balance, drcr, void, gstvoid, datetrnx, dateacct) VALUES
   ('ORX', 'D1', 'C1', 6, 'P1', 100, 0, 1, 0, 0, '2025-02-20', '2025-02-20'), ('ORY', 'D1', 'C1', 7, 'P1', 30, 0, 0, 0, 0, '2025-03-10', '2025-03-10'),
-  ('IV1', 'D1', 'C1', 8, 'P1', 250, 250, 0, 0, 0, '2025-03-11', '2025-03-11'), ('IV1', 'C1', 'C1', 9, 'P2', 40, 0, 1, 0, 0, '2025-03-12', '2025-03-12');
+  ('IV1', 'D1', 'C1', 8, 'P1', 250, 250, 0, 0, 0, '2025-03-11', '2025-03-11'), ('IV1', 'C1', 'C1', 9, 'P2', 40, 0, 1, 0, 0, '2025-03-12', '2025-03-12'),
+  ('JVZ', 'D1', 'C1', 10, 'P1', 25, 0, 1, 0, 0, '2025-03-13', '2025-03-13');
 INSERT INTO redpmtrnxmain (glcode, deptcode, compcode, docno, partyid, amount, balance, drcr, void, gstvoid, datetrnx, dateacct) VALUES
   ('OR1', 'D1', 'C1', 1, 'T1', 70, 0, 1, 0, 0, '2025-03-01', '2025-03-01'), ('IV1', 'D1', 'C1', 2, 'T1', 90, 90, 0, 0, 0, '2025-03-01', '2025-03-01');
 INSERT INTO redsatrnxmain (glcode, deptcode, compcode, docno, partyid, amount, balance, drcr, void, gstvoid, datetrnx, dateacct) VALUES
