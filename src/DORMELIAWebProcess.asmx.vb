@@ -664,6 +664,7 @@ Public Class DORMELIAWebProcess
                 strTable = "stktrnxmain"
                 strDept = strDeptCode
             Case Else
+                Return "0^0"
         End Select
 
         If strFilterSet = "" Then
@@ -749,6 +750,7 @@ Public Class DORMELIAWebProcess
                 strTable = "stktrnxmain"
                 strDept = strDeptCode
             Case Else
+                Return "0^0"
         End Select
 
         Select Case strProductSeries
