@@ -15,7 +15,6 @@ Public Class DORMELIAWebProcess
     Inherits System.Web.Services.WebService
 
     Dim cnConnection1 As SqlConnection
-    Dim cnConnection2 As SqlConnection
     Dim cmSqlCommand As SqlCommand
     Dim cmSqlDataAdapter As SqlDataAdapter
     Dim dsDataset As DataSet
@@ -23,10 +22,6 @@ Public Class DORMELIAWebProcess
     Dim drDatarow As DataRow
 
     Dim intIndex As Integer
-    Dim objObject As Object
-    Dim encryptData, apprequestregister As String
-    Dim strSqlCmd As String
-    Dim dtConnectionParameter As DataTable
 
     <WebMethod()> _
     Public Function dashBoardOne(ByVal strServer As String, _
@@ -135,8 +130,6 @@ Public Class DORMELIAWebProcess
         Dim dtInbox, dtOutbox, dtDashboard As DataTable
         Dim ws As String()
 
-        dtInbox = New DataTable()
-        dtOutbox = New DataTable()
         dtDashboard = New DataTable
 
         dtDashboard.TableName = "Table"
@@ -436,7 +429,6 @@ Public Class DORMELIAWebProcess
             Return "0"
         End If
 
-        dtDatatable = New DataTable
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
@@ -1091,7 +1083,6 @@ Public Class DORMELIAWebProcess
             Return dtDatatable
         End If
 
-        dtDatatable = New DataTable
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
@@ -1188,7 +1179,7 @@ Public Class DORMELIAWebProcess
         dtResult.Columns.Add(New DataColumn("creditamount", GetType(Decimal)))
         dtResult.Columns.Add(New DataColumn("balancecd", GetType(Decimal)))
 
-        Dim AmtI, amtH, amtF As Decimal
+        Dim amtH, amtF As Decimal
         Dim docno As String = ""
 
         strDateAcct = DateBegin.ToString("dd/MM/yyyy")
@@ -1204,8 +1195,7 @@ Public Class DORMELIAWebProcess
         Dim dec(dtDatatable.Rows.Count - 1) As Decimal
 
         For intIndex = 0 To dtDatatable.Rows.Count - 1
-            AmtI = CDec(Convert.ToInt32(dtDatatable.Rows(intIndex).Item("drcr")))
-            If AmtI = 0 Then
+            If Convert.ToInt32(dtDatatable.Rows(intIndex).Item("drcr")) = 0 Then
                 dec(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount")) * -1
             Else
                 dec(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount"))
@@ -1220,7 +1210,7 @@ Public Class DORMELIAWebProcess
                 amtF = 0
                 amtH = dec(intIndex)
             Else
-                amtF = CDec(dec(intIndex) * -1)
+                amtF = dec(intIndex) * -1
                 amtH = 0
             End If
 
@@ -1249,7 +1239,7 @@ Public Class DORMELIAWebProcess
 
         strSqlcmd = "SELECT " & strColumnName & " FROM " & strTableName & strCriteria
 
-        cmSqlCommand = New SqlCommand("SELECT " & strColumnName & " FROM " & strTableName & strCriteria, cnConnection)
+        cmSqlCommand = New SqlCommand(strSqlcmd, cnConnection)
 
         Try
             Return CStr(cmSqlCommand.ExecuteScalar)
@@ -1324,7 +1314,7 @@ Public Class DORMELIAWebProcess
             End If
         End While
 
-        Return CStr(itemdscp)
+        Return itemdscp
 
     End Function
 
