@@ -116,8 +116,8 @@ Public Class DORMELIAWebProcess
 
         cmSqlCommand.ExecuteNonQuery()
 
-        Dim strBankBalance As String = ""
-        Dim strAllmsg As String = ""
+        Dim strAmount As String = ""
+        Dim strItemCount As String = ""
         Dim strResult As String = ""
         Dim strDoc As String = ""
         Dim strTransit As String = "'"
@@ -233,26 +233,26 @@ Public Class DORMELIAWebProcess
         If strAcctnoCB = "" Or strCompcodeCBAP = "" Then
             dtDashboard.Rows.Add("cashbank", "", "0", "0", "0")
         Else
-            strBankBalance = subCashBankDashBoard(strServerName, strServer, strDatabase, strAcctnoCB, strCompcodeCBAP)
-            dtDashboard.Rows.Add("cashbank", "", "0", strBankBalance, "0")
+            strAmount = subCashBankDashBoard(strServerName, strServer, strDatabase, strAcctnoCB, strCompcodeCBAP)
+            dtDashboard.Rows.Add("cashbank", "", "0", strAmount, "0")
         End If
 
         If strCriteriaLC = "" Then
             strCriteriaLC = "1=1"
-            strAllmsg = subLeaveCalendar(strServerName, strServer, strDatabase, strCriteriaLC)
-            dtDashboard.Rows.Add("leavecalendar", "", strAllmsg, "0", "0")
+            strItemCount = subLeaveCalendar(strServerName, strServer, strDatabase, strCriteriaLC)
+            dtDashboard.Rows.Add("leavecalendar", "", strItemCount, "0", "0")
         Else
-            strAllmsg = subLeaveCalendar(strServerName, strServer, strDatabase, strCriteriaLC)
-            dtDashboard.Rows.Add("leavecalendar", "", strAllmsg, "0", "0")
+            strItemCount = subLeaveCalendar(strServerName, strServer, strDatabase, strCriteriaLC)
+            dtDashboard.Rows.Add("leavecalendar", "", strItemCount, "0", "0")
         End If
 
         If strFilterSetSJ = "" Then
             strFilterSetSJ = "DATEPART(yy,GETDATE())=DATEPART(yy,register) AND DATEPART(m,GETDATE())=DATEPART(m,register) AND DATEPART(d,GETDATE())=DATEPART(d,register) ORDER BY register"
-            strAllmsg = subSystemJournal(strServerName, strServer, strDatabase, strFilterSetSJ)
-            dtDashboard.Rows.Add("systemjournal", "", strAllmsg, "0", "0")
+            strItemCount = subSystemJournal(strServerName, strServer, strDatabase, strFilterSetSJ)
+            dtDashboard.Rows.Add("systemjournal", "", strItemCount, "0", "0")
         Else
-            strAllmsg = subSystemJournal(strServerName, strServer, strDatabase, strFilterSetSJ)
-            dtDashboard.Rows.Add("systemjournal", "", strAllmsg, "0", "0")
+            strItemCount = subSystemJournal(strServerName, strServer, strDatabase, strFilterSetSJ)
+            dtDashboard.Rows.Add("systemjournal", "", strItemCount, "0", "0")
         End If
 
         If strCompcodeCBAP = "" Then
@@ -260,34 +260,34 @@ Public Class DORMELIAWebProcess
         Else
             strResult = subAccountPayableSummary(strServerName, strServer, strDatabase, strCompcodeCBAP)
             ws = strResult.Split("^")
-            strAllmsg = ws(0)
-            strBankBalance = ws(1)
-            dtDashboard.Rows.Add("accountpayablesummary", "", strAllmsg, strBankBalance, "0")
+            strItemCount = ws(0)
+            strAmount = ws(1)
+            dtDashboard.Rows.Add("accountpayablesummary", "", strItemCount, strAmount, "0")
         End If
 
         strResult = subPaymentCollection(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode, strFiltersetPC)
         ws = strResult.Split("^")
-        strAllmsg = ws(0)
-        strBankBalance = ws(1)
-        dtDashboard.Rows.Add("paymentcollection", "", strAllmsg, strBankBalance, "0")
+        strItemCount = ws(0)
+        strAmount = ws(1)
+        dtDashboard.Rows.Add("paymentcollection", "", strItemCount, strAmount, "0")
 
         strResult = subDebtAgingSummary(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode)
         ws = strResult.Split("^")
-        strAllmsg = ws(0)
-        strBankBalance = ws(1)
-        dtDashboard.Rows.Add("debtagingsummary", "", strAllmsg, strBankBalance, "0")
+        strItemCount = ws(0)
+        strAmount = ws(1)
+        dtDashboard.Rows.Add("debtagingsummary", "", strItemCount, strAmount, "0")
 
         strResult = subTenancyStatus(strServerName, strServer, strDatabase, strFiltersetTS, strdeptcode)
         ws = strResult.Split("^")
-        strAllmsg = ws(0)
-        strBankBalance = ws(1)
-        dtDashboard.Rows.Add("tenancystatus", "", strAllmsg, strBankBalance, "0")
+        strItemCount = ws(0)
+        strAmount = ws(1)
+        dtDashboard.Rows.Add("tenancystatus", "", strItemCount, strAmount, "0")
 
         strResult = subSalesInvoice(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode, strFiltersetSI)
         ws = strResult.Split("^")
-        strAllmsg = ws(0)
-        strBankBalance = ws(1)
-        dtDashboard.Rows.Add("salesinvoice", "", strAllmsg, strBankBalance, "0")
+        strItemCount = ws(0)
+        strAmount = ws(1)
+        dtDashboard.Rows.Add("salesinvoice", "", strItemCount, strAmount, "0")
 
         Return dtDashboard
 
@@ -584,28 +584,28 @@ Public Class DORMELIAWebProcess
         cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
-        Dim strBankBalance, strAllmsg As String
-        Dim strNoSupp As String
+        Dim strItemCount, strAmount As String
+        Dim strSqlCmd As String
 
-        strBankBalance = ""
-        strAllmsg = ""
-        strNoSupp = ""
+        strItemCount = ""
+        strAmount = ""
+        strSqlCmd = ""
 
-        strNoSupp = "SELECT acctno FROM gltrnxmain AS a WHERE amount<0 AND balance>0 AND compcode=@compcode" & _
+        strSqlCmd = "SELECT acctno FROM gltrnxmain AS a WHERE amount<0 AND balance>0 AND compcode=@compcode" & _
                       " AND acctlink=4 GROUP BY acctno"
 
-        cmSqlDataAdapter = New SqlDataAdapter(strNoSupp, cnConnection1)
+        cmSqlDataAdapter = New SqlDataAdapter(strSqlCmd, cnConnection1)
         cmSqlDataAdapter.SelectCommand.Parameters.AddWithValue("@compcode", strCompcodeAP)
         dsDataset = New DataSet
         cmSqlDataAdapter.Fill(dsDataset)
 
         dtDatatable = dsDataset.Tables(0)
-        strBankBalance = Convert.ToString(dtDatatable.Rows.Count)
+        strItemCount = Convert.ToString(dtDatatable.Rows.Count)
 
-        strNoSupp = "SELECT SUM(balance) AS amount FROM gltrnxmain AS a WHERE amount<0 AND balance>0 AND dateacct<=GETDATE() AND compcode=@compcode" & _
+        strSqlCmd = "SELECT SUM(balance) AS amount FROM gltrnxmain AS a WHERE amount<0 AND balance>0 AND dateacct<=GETDATE() AND compcode=@compcode" & _
                       " AND acctlink=4"
 
-        cmSqlDataAdapter = New SqlDataAdapter(strNoSupp, cnConnection1)
+        cmSqlDataAdapter = New SqlDataAdapter(strSqlCmd, cnConnection1)
         cmSqlDataAdapter.SelectCommand.Parameters.AddWithValue("@compcode", strCompcodeAP)
         dsDataset = New DataSet
         cmSqlDataAdapter.Fill(dsDataset)
@@ -613,12 +613,12 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            strAllmsg = "0"
+            strAmount = "0"
         Else
-            strAllmsg = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
+            strAmount = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
         End If
 
-        Return strBankBalance & "^" & strAllmsg
+        Return strItemCount & "^" & strAmount
 
     End Function
 
@@ -629,15 +629,15 @@ Public Class DORMELIAWebProcess
                                           ByVal strDeptCode As String, _
                                           ByVal strCompCode As String, _
                                           ByVal strFilterSet As String) As String
-        Dim strSqlCmd, strAllmsg As String
-        Dim strBankBalance, strTable, strDept As String
+        Dim strSqlCmd, strAmount As String
+        Dim strItemCount, strTable, strDept As String
 
         cnConnection1.Close()
         cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
-        strBankBalance = ""
-        strAllmsg = ""
+        strItemCount = ""
+        strAmount = ""
         strSqlCmd = ""
         strTable = ""
         strDept = ""
@@ -679,7 +679,7 @@ Public Class DORMELIAWebProcess
         dsDataset = New DataSet
         cmSqlDataAdapter.Fill(dsDataset)
         dtDatatable = dsDataset.Tables(0)
-        strBankBalance = Convert.ToString(dtDatatable.Rows.Count)
+        strItemCount = Convert.ToString(dtDatatable.Rows.Count)
 
         Select Case strProductSeries
             Case "SO"
@@ -699,12 +699,12 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            strAllmsg = "0"
+            strAmount = "0"
         Else
-            strAllmsg = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
+            strAmount = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
         End If
 
-        Return strBankBalance & "^" & strAllmsg
+        Return strItemCount & "^" & strAmount
 
     End Function
 
@@ -719,11 +719,11 @@ Public Class DORMELIAWebProcess
         cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
-        Dim strAllmsg, strSqlCmd, strBankBalance As String
+        Dim strAmount, strSqlCmd, strItemCount As String
         Dim strTable, strDept As String
 
-        strBankBalance = ""
-        strAllmsg = ""
+        strItemCount = ""
+        strAmount = ""
         strSqlCmd = ""
         strTable = ""
         strDept = ""
@@ -762,7 +762,7 @@ Public Class DORMELIAWebProcess
         dsDataset = New DataSet
         cmSqlDataAdapter.Fill(dsDataset)
         dtDatatable = dsDataset.Tables(0)
-        strBankBalance = Convert.ToString(dtDatatable.Rows.Count)
+        strItemCount = Convert.ToString(dtDatatable.Rows.Count)
 
         Select Case strProductSeries
             Case "SO"
@@ -781,12 +781,12 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            strAllmsg = "0"
+            strAmount = "0"
         Else
-            strAllmsg = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
+            strAmount = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
         End If
 
-        Return strBankBalance & "^" & strAllmsg
+        Return strItemCount & "^" & strAmount
 
     End Function
 
@@ -799,10 +799,10 @@ Public Class DORMELIAWebProcess
         cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
-        Dim strAllmsg, strSqlCmd, strBankBalance As String
+        Dim strAmount, strSqlCmd, strItemCount As String
 
-        strBankBalance = ""
-        strAllmsg = ""
+        strItemCount = ""
+        strAmount = ""
         strSqlCmd = ""
 
         If strFilterset = "" Then
@@ -819,9 +819,9 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("lotcount")) = True Then
-            strBankBalance = "0"
+            strItemCount = "0"
         Else
-            strBankBalance = Convert.ToString(dtDatatable.Rows(0).Item("lotcount"))
+            strItemCount = Convert.ToString(dtDatatable.Rows(0).Item("lotcount"))
         End If
 
         strSqlCmd = "SELECT SUM(b.builtup) AS builtup FROM redlotinfo AS a LEFT JOIN redpmbillagrm AS b ON b.lotid=a.itemid AND b.agrmparty=2 AND a.deptcode=@deptcode AND " & _
@@ -834,12 +834,12 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("builtup")) = True Then
-            strAllmsg = "0"
+            strAmount = "0"
         Else
-            strAllmsg = Convert.ToString(dtDatatable.Rows(0).Item("builtup"))
+            strAmount = Convert.ToString(dtDatatable.Rows(0).Item("builtup"))
         End If
 
-        Return strBankBalance & "^" & strAllmsg
+        Return strItemCount & "^" & strAmount
     End Function
 
     Private Function subSalesInvoice(ByVal strServerName As String, _
@@ -849,15 +849,15 @@ Public Class DORMELIAWebProcess
                                           ByVal strDeptCode As String, _
                                           ByVal strCompCode As String, _
                                           ByVal strFilterSet As String) As String
-        Dim strSqlCmd, strAllmsg As String
-        Dim strBankBalance, strTable, strDept As String
+        Dim strSqlCmd, strAmount As String
+        Dim strItemCount, strTable, strDept As String
 
         cnConnection1.Close()
         cnConnection1 = New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = strServerName & "\" & strServer, .InitialCatalog = strDatabase, .IntegratedSecurity = True, .ConnectTimeout = 300}).ConnectionString)
         cnConnection1.Open()
 
-        strBankBalance = ""
-        strAllmsg = ""
+        strItemCount = ""
+        strAmount = ""
         strSqlCmd = ""
         strTable = ""
         strDept = ""
@@ -905,7 +905,7 @@ Public Class DORMELIAWebProcess
         dsDataset = New DataSet
         cmSqlDataAdapter.Fill(dsDataset)
         dtDatatable = dsDataset.Tables(0)
-        strBankBalance = Convert.ToString(dtDatatable.Rows.Count)
+        strItemCount = Convert.ToString(dtDatatable.Rows.Count)
 
         Select Case strProductSeries
             Case "STK"
@@ -933,12 +933,12 @@ Public Class DORMELIAWebProcess
         dtDatatable = dsDataset.Tables(0)
 
         If IsDBNull(dtDatatable.Rows(0).Item("amount")) = True Then
-            strAllmsg = "0"
+            strAmount = "0"
         Else
-            strAllmsg = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
+            strAmount = Convert.ToString(dtDatatable.Rows(0).Item("amount"))
         End If
 
-        Return strBankBalance & "^" & strAllmsg
+        Return strItemCount & "^" & strAmount
 
     End Function
 
