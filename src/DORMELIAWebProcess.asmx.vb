@@ -121,11 +121,11 @@ Public Class DORMELIAWebProcess
         Dim strResult As String = ""
         Dim strDoc As String = ""
         Dim strTransit As String = "'"
-        Dim intLoop1 As Integer = 0
-        Dim intLoop22 As Integer = 0
-        Dim intLoop2 As Integer = 0
+        Dim intTaskCount As Integer = 0
+        Dim intUnnoticedCount As Integer = 0
+        Dim intNoticedCount As Integer = 0
         Dim intLoop3 As Integer = 0
-        Dim inttotalcontract As Integer = 0
+        Dim intUnnoticed As Integer = 0
 
         Dim dtInbox, dtOutbox, dtDashboard As DataTable
         Dim ws As String()
@@ -144,52 +144,52 @@ Public Class DORMELIAWebProcess
 
         For intIndex = 0 To dtInbox.Rows.Count - 1
             If strTransit = "" Then
-                intLoop1 = 0
-                intLoop2 = 0
+                intTaskCount = 0
+                intNoticedCount = 0
                 For intLoop3 = 0 To dtInbox.Rows.Count - 1
                     If Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc"))
-                    intLoop1 += 1
+                    intTaskCount += 1
                     If Convert.ToInt32(dtInbox.Rows(intLoop3).Item("tasknotice")) > 0 Then
-                        intLoop2 += 1
+                        intNoticedCount += 1
                     End If
                 Next
 
-                inttotalcontract = intLoop1 - intLoop2
+                intUnnoticed = intTaskCount - intNoticedCount
 
-                If inttotalcontract > 0 Then
-                    intLoop22 = inttotalcontract
+                If intUnnoticed > 0 Then
+                    intUnnoticedCount = intUnnoticed
                 Else
-                    intLoop22 = 0
+                    intUnnoticedCount = 0
                 End If
 
-                dtDashboard.Rows.Add("inbox", strDoc, Convert.ToString(intLoop1), "0", Convert.ToString(intLoop22))
+                dtDashboard.Rows.Add("inbox", strDoc, Convert.ToString(intTaskCount), "0", Convert.ToString(intUnnoticedCount))
 
                 strTransit = Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc"))
             End If
 
             If strTransit <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then
 
-                intLoop1 = 0
-                intLoop2 = 0
+                intTaskCount = 0
+                intNoticedCount = 0
                 For intLoop3 = 0 To dtInbox.Rows.Count - 1
                     If Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtInbox.Rows(intLoop3).Item("taskdoc"))
-                    intLoop1 += 1
+                    intTaskCount += 1
                     If Convert.ToInt32(dtInbox.Rows(intLoop3).Item("tasknotice")) > 0 Then
-                        intLoop2 += 1
+                        intNoticedCount += 1
                     End If
                 Next
 
-                inttotalcontract = intLoop1 - intLoop2
+                intUnnoticed = intTaskCount - intNoticedCount
 
-                If inttotalcontract > 0 Then
-                    intLoop22 = inttotalcontract
+                If intUnnoticed > 0 Then
+                    intUnnoticedCount = intUnnoticed
                 Else
-                    intLoop22 = 0
+                    intUnnoticedCount = 0
                 End If
 
-                dtDashboard.Rows.Add("inbox", strDoc, Convert.ToString(intLoop1), "0", Convert.ToString(intLoop22))
+                dtDashboard.Rows.Add("inbox", strDoc, Convert.ToString(intTaskCount), "0", Convert.ToString(intUnnoticedCount))
 
                 strTransit = Convert.ToString(dtInbox.Rows(intIndex).Item("taskdoc"))
             End If
@@ -201,28 +201,28 @@ Public Class DORMELIAWebProcess
 
         For intIndex = 0 To dtOutbox.Rows.Count - 1
             If strTransit = "" Then
-                intLoop1 = 0
+                intTaskCount = 0
                 For intLoop3 = 0 To dtOutbox.Rows.Count - 1
                     If Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc"))
-                    intLoop1 += 1
+                    intTaskCount += 1
                 Next
 
-                dtDashboard.Rows.Add("outbox", strDoc, Convert.ToString(intLoop1), "0", "0")
+                dtDashboard.Rows.Add("outbox", strDoc, Convert.ToString(intTaskCount), "0", "0")
 
                 strTransit = Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc"))
             End If
 
             If strTransit <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then
 
-                intLoop1 = 0
+                intTaskCount = 0
                 For intLoop3 = 0 To dtOutbox.Rows.Count - 1
                     If Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc")) <> Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc")) Then Continue For
                     strDoc = Convert.ToString(dtOutbox.Rows(intLoop3).Item("taskdoc"))
-                    intLoop1 += 1
+                    intTaskCount += 1
                 Next
 
-                dtDashboard.Rows.Add("outbox", strDoc, Convert.ToString(intLoop1), "0", "0")
+                dtDashboard.Rows.Add("outbox", strDoc, Convert.ToString(intTaskCount), "0", "0")
 
                 strTransit = Convert.ToString(dtOutbox.Rows(intIndex).Item("taskdoc"))
             End If
