@@ -383,9 +383,9 @@ Public Class DORMELIAWebProcess
         cnConnection1.Open()
 
         Dim dblAmount As Double
-        Dim strSqlCmd, strDateTime, strCommenceDate, strGLApp, strTablea As String
-        Dim dtTable, dtTable1 As DataTable
-        Dim inti2 As Integer
+        Dim strSqlCmd, strDateTime, strCommenceDate, strAppTable, strApp As String
+        Dim dtTables, dtApps As DataTable
+        Dim intTable As Integer
         Dim strDate As String
 
         strSqlCmd = ""
@@ -404,7 +404,7 @@ Public Class DORMELIAWebProcess
             Return "0"
         End If
 
-        dtTable = dsDataset.Tables(0)
+        dtTables = dsDataset.Tables(0)
         'END OF CHECK TABLE EXIST
 
         strSqlCmd = "SELECT * FROM sysmenu WHERE active=1"
@@ -416,7 +416,7 @@ Public Class DORMELIAWebProcess
             Return "0"
         End If
 
-        dtTable1 = dsDataset.Tables(0)
+        dtApps = dsDataset.Tables(0)
 
         strSqlCmd = "SELECT SUM(amount) AS amount FROM gltrnxmain WHERE acctno=@acctno AND compcode=@compcode AND dateacct<='" & strDateTime & "'"
         cmSqlDataAdapter = New SqlDataAdapter(strSqlCmd, cnConnection1)
@@ -443,22 +443,22 @@ Public Class DORMELIAWebProcess
             Return "0"
         End If
 
-        strTablea = ""
-        strGLApp = ""
-        inti2 = 0
+        strApp = ""
+        strAppTable = ""
+        intTable = 0
 
         strDate = (Convert.ToDateTime(strCommenceDate)).ToString("MM/dd/yyyy")
 
-        For intIndex = 0 To dtTable1.Rows.Count - 1
-            strTablea = Trim(Convert.ToString(dtTable1.Rows(intIndex).Item("app"))).ToLower()
-            strGLApp = strTablea & "trnxmain"
+        For intIndex = 0 To dtApps.Rows.Count - 1
+            strApp = Trim(Convert.ToString(dtApps.Rows(intIndex).Item("app"))).ToLower()
+            strAppTable = strApp & "trnxmain"
 
-            For inti2 = 0 To dtTable.Rows.Count - 1
-                If Trim(Convert.ToString(dtTable.Rows(inti2).Item("table_name"))) = strGLApp Then
+            For intTable = 0 To dtTables.Rows.Count - 1
+                If Trim(Convert.ToString(dtTables.Rows(intTable).Item("table_name"))) = strAppTable Then
 
-                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strGLApp & " AS a, glcode AS b WHERE b.debitacctno>'' AND b.debitacctno=@acctno" & _
+                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strAppTable & " AS a, glcode AS b WHERE b.debitacctno>'' AND b.debitacctno=@acctno" & _
                     " AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & _
-                    strTablea & "' AND a.datevoid IS NULL AND a.compcode=@compcode" & _
+                    strApp & "' AND a.datevoid IS NULL AND a.compcode=@compcode" & _
                     " AND b.compcode=@compcode" & _
                     " AND dateacct<='" & _
                     strDateTime & "' AND datepost IS NULL AND dateacct>='" & strDate & "'"
@@ -477,9 +477,9 @@ Public Class DORMELIAWebProcess
                         dblAmount += Convert.ToDouble(dtDatatable.Rows(0).Item("amount"))
                     End If
 
-                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strGLApp & " AS a, glcode AS b WHERE b.creditacctno>'' AND b.creditacctno=@acctno" & _
+                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strAppTable & " AS a, glcode AS b WHERE b.creditacctno>'' AND b.creditacctno=@acctno" & _
                     " AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & _
-                    strTablea & "' AND a.datevoid IS NULL AND a.compcode=@compcode" & _
+                    strApp & "' AND a.datevoid IS NULL AND a.compcode=@compcode" & _
                     " AND b.compcode=@compcode" & _
                     " AND dateacct<='" & _
                     strDateTime & "' AND datepost IS NULL AND dateacct>='" & strDate & "'"
@@ -955,8 +955,8 @@ Public Class DORMELIAWebProcess
 
         Dim strServerName As String = ""
         Dim strPath As String
-        Dim dtResult, dtDataTable1, dtDataTable2 As DataTable
-        Dim strSqlCmd, strSqlList, strCommenceDate, strDateEnd, strDate, strTablea, strGLApp, strDateAcct As String
+        Dim dtResult, dtApps, dtTables As DataTable
+        Dim strSqlCmd, strSqlList, strCommenceDate, strDateEnd, strDate, strApp, strAppTable, strDateAcct As String
         Dim apprequestregister As String
 
         strPath = "C:\Web Server\pm\AldeRix.xml"
@@ -1040,7 +1040,7 @@ Public Class DORMELIAWebProcess
         strDateEnd = DateEnd.ToString("MM/dd/yyyy")
 
         Dim dblAmount As Double = 0
-        Dim inti2 As Integer
+        Dim intTable As Integer
 
         'CHECK TABLE EXIST
         strSqlCmd = "SELECT table_name FROM INFORMATION_SCHEMA.TABLES"
@@ -1053,7 +1053,7 @@ Public Class DORMELIAWebProcess
             dtDatatable.Rows.Add(drDatarow)
             Return dtDatatable
         Else
-            dtDataTable2 = dsDataset.Tables(0)
+            dtTables = dsDataset.Tables(0)
         End If
 
         strSqlCmd = "SELECT * FROM sysmenu WHERE active=1"
@@ -1066,7 +1066,7 @@ Public Class DORMELIAWebProcess
             dtDatatable.Rows.Add(drDatarow)
             Return dtDatatable
         Else
-            dtDataTable1 = dsDataset.Tables(0)
+            dtApps = dsDataset.Tables(0)
         End If
 
         strSqlCmd = "SELECT SUM(amount) AS amount FROM gltrnxmain WHERE acctno=@acctno AND compcode=@compcode AND dateacct<'" & strDateBegin & "'"
@@ -1099,24 +1099,24 @@ Public Class DORMELIAWebProcess
             Return drDatarow.Table
         End If
 
-        strTablea = ""
-        strGLApp = ""
-        inti2 = 0
+        strApp = ""
+        strAppTable = ""
+        intTable = 0
 
         strDate = (Convert.ToDateTime(strCommenceDate)).ToString("MM/dd/yyyy")
 
         strSqlList = "SELECT source, datepost, dateacct, deptcode, docno, refno, manualno, partyname, itemdscp, amount, 2 AS drcr, 0.0 AS debitamount, 0.0 AS creditamount, 0.0 AS balancecd FROM gltrnxmain WHERE acctno=@acctno AND compcode=@compcode AND dateacct>='" & strDateBegin & "' AND dateacct<='" & strDateEnd & "'"
 
-        For intIndex = 0 To dtDataTable1.Rows.Count - 1
-            strTablea = Trim(Convert.ToString(dtDataTable1.Rows(intIndex).Item("app"))).ToLower()
-            strGLApp = strTablea & "trnxmain"
+        For intIndex = 0 To dtApps.Rows.Count - 1
+            strApp = Trim(Convert.ToString(dtApps.Rows(intIndex).Item("app"))).ToLower()
+            strAppTable = strApp & "trnxmain"
 
-            For inti2 = 0 To dtDataTable2.Rows.Count - 1
-                If Trim(Convert.ToString(dtDataTable2.Rows(inti2).Item("table_name"))) = strGLApp Then
+            For intTable = 0 To dtTables.Rows.Count - 1
+                If Trim(Convert.ToString(dtTables.Rows(intTable).Item("table_name"))) = strAppTable Then
 
-                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strGLApp & " AS a, glcode AS b WHERE b.debitacctno>'' AND b.debitacctno=@acctno" & _
+                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strAppTable & " AS a, glcode AS b WHERE b.debitacctno>'' AND b.debitacctno=@acctno" & _
                     " AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & _
-                    strTablea & "' AND (a.datevoid IS NULL OR a.datevoid>'" & _
+                    strApp & "' AND (a.datevoid IS NULL OR a.datevoid>'" & _
                     strDateBegin & "') AND a.compcode=@compcode" & _
                     " AND b.compcode=@compcode" & _
                     " AND dateacct<'" & _
@@ -1132,9 +1132,9 @@ Public Class DORMELIAWebProcess
                         dblAmount += Convert.ToDouble(dtDatatable.Rows(0).Item("amount"))
                     End If
 
-                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strGLApp & " AS a, glcode AS b WHERE b.creditacctno>'' AND b.creditacctno=@acctno" & _
+                    strSqlCmd = "SELECT SUM(amount) AS amount FROM " & strAppTable & " AS a, glcode AS b WHERE b.creditacctno>'' AND b.creditacctno=@acctno" & _
                     " AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & _
-                    strTablea & "' AND (a.datevoid IS NULL OR a.datevoid>'" & _
+                    strApp & "' AND (a.datevoid IS NULL OR a.datevoid>'" & _
                     strDateBegin & "') AND a.compcode=@compcode" & _
                     " AND b.compcode=@compcode" & _
                     " AND dateacct<'" & _
@@ -1150,8 +1150,8 @@ Public Class DORMELIAWebProcess
                         dblAmount -= Convert.ToDouble(dtDatatable.Rows(0).Item("amount"))
                     End If
 
-                    strSqlList = strSqlList & " UNION ALL SELECT '" & strTablea & "' AS source, datepost, dateacct, a.deptcode, LEFT(a.glcode,2)+LTRIM(STR(docno)) AS docno, refno, manualno, '' AS partyname, a.itemdscp, amount, a.drcr, 0.0 AS debitamount, 0.0 AS creditamount, 0.0 AS balancecd FROM " & strGLApp & " AS a, glcode AS b WHERE (b.debitacctno>'' AND b.debitacctno=@acctno" & _
-                    " OR b.creditacctno>'' AND b.creditacctno=@acctno) AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & strTablea & _
+                    strSqlList = strSqlList & " UNION ALL SELECT '" & strApp & "' AS source, datepost, dateacct, a.deptcode, LEFT(a.glcode,2)+LTRIM(STR(docno)) AS docno, refno, manualno, '' AS partyname, a.itemdscp, amount, a.drcr, 0.0 AS debitamount, 0.0 AS creditamount, 0.0 AS balancecd FROM " & strAppTable & " AS a, glcode AS b WHERE (b.debitacctno>'' AND b.debitacctno=@acctno" & _
+                    " OR b.creditacctno>'' AND b.creditacctno=@acctno) AND a.glcode=b.glcode AND a.deptcode=b.deptcode AND b.app='" & strApp & _
                     "' AND a.compcode=@compcode" & _
                     " AND b.compcode=@compcode" & _
                     " AND dateacct>='" & strDateBegin & _
