@@ -1179,26 +1179,26 @@ Public Class DORMELIAWebProcess
         dtResult.Columns.Add(New DataColumn("creditamount", GetType(Decimal)))
         dtResult.Columns.Add(New DataColumn("balancecd", GetType(Decimal)))
 
-        Dim amtH, amtF As Decimal
+        Dim decDebit, decCredit As Decimal
         Dim docno As String = ""
 
         strDateAcct = DateBegin.ToString("dd/MM/yyyy")
 
         If dblAmount > 0 Then
-            amtH = CDec(dblAmount)
+            decDebit = CDec(dblAmount)
         Else
-            amtF = CDec(dblAmount * -1)
+            decCredit = CDec(dblAmount * -1)
         End If
 
-        dtResult.Rows.Add(strDateAcct, "BALANCE B/F", amtH, amtF, dblAmount)
+        dtResult.Rows.Add(strDateAcct, "BALANCE B/F", decDebit, decCredit, dblAmount)
 
-        Dim dec(dtDatatable.Rows.Count - 1) As Decimal
+        Dim decAmount(dtDatatable.Rows.Count - 1) As Decimal
 
         For intIndex = 0 To dtDatatable.Rows.Count - 1
             If Convert.ToInt32(dtDatatable.Rows(intIndex).Item("drcr")) = 0 Then
-                dec(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount")) * -1
+                decAmount(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount")) * -1
             Else
-                dec(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount"))
+                decAmount(intIndex) = Convert.ToDecimal(dtDatatable.Rows(intIndex).Item("amount"))
             End If
         Next
 
@@ -1206,17 +1206,17 @@ Public Class DORMELIAWebProcess
             strDateAcct = (Convert.ToDateTime(dtDatatable.Rows(intIndex).Item("dateacct"))).ToString("dd/MM/yyyy")
             docno = Convert.ToString(dtDatatable.Rows(intIndex).Item("docno"))
 
-            If dec(intIndex) > 0 Then
-                amtF = 0
-                amtH = dec(intIndex)
+            If decAmount(intIndex) > 0 Then
+                decCredit = 0
+                decDebit = decAmount(intIndex)
             Else
-                amtF = dec(intIndex) * -1
-                amtH = 0
+                decCredit = decAmount(intIndex) * -1
+                decDebit = 0
             End If
 
-            dblAmount += Convert.ToDouble(dec(intIndex))
+            dblAmount += Convert.ToDouble(decAmount(intIndex))
 
-            dtResult.Rows.Add(strDateAcct, docno, amtH, amtF, dblAmount)
+            dtResult.Rows.Add(strDateAcct, docno, decDebit, decCredit, dblAmount)
 
         Next
 
@@ -1253,7 +1253,7 @@ Public Class DORMELIAWebProcess
 
     Public Function subDecrypt(ByVal cCrypstr)
 
-        Dim itemdscp As String
+        Dim strDecrypted As String
         Dim strtrimcode, strCrypstr As String
         Dim shtLoop As Short
         Dim chrTemp As String
@@ -1288,7 +1288,7 @@ Public Class DORMELIAWebProcess
         chrTemp = Left(strCrypstr, 6)
         shtLoop = 1
         strCrypstr = Mid(strCrypstr, 7)
-        itemdscp = ""
+        strDecrypted = ""
 
         While Len(strCrypstr) > 0
             'skips the number of chars given by the current digit of chrTemp
@@ -1302,7 +1302,7 @@ Public Class DORMELIAWebProcess
             End If
 
             'return string of the char code given by the first 2 numeric chars
-            itemdscp += ChrW(CType(chrTemp2, Integer))
+            strDecrypted += ChrW(CType(chrTemp2, Integer))
 
             'returns cryp_str from position 3 onward.
             strCrypstr = Mid(strCrypstr, 3)
@@ -1314,7 +1314,7 @@ Public Class DORMELIAWebProcess
             End If
         End While
 
-        Return itemdscp
+        Return strDecrypted
 
     End Function
 
