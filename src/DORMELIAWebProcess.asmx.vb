@@ -128,7 +128,7 @@ Public Class DORMELIAWebProcess
         Dim intUnnoticed As Integer = 0
 
         Dim dtInbox, dtOutbox, dtDashboard As DataTable
-        Dim ws As String()
+        Dim strParts As String()
 
         dtDashboard = New DataTable
 
@@ -259,34 +259,34 @@ Public Class DORMELIAWebProcess
             dtDashboard.Rows.Add("accountpayablesummary", "", "0", "0", "0")
         Else
             strResult = subAccountPayableSummary(strServerName, strServer, strDatabase, strCompcodeCBAP)
-            ws = strResult.Split("^")
-            strItemCount = ws(0)
-            strAmount = ws(1)
+            strParts = strResult.Split("^")
+            strItemCount = strParts(0)
+            strAmount = strParts(1)
             dtDashboard.Rows.Add("accountpayablesummary", "", strItemCount, strAmount, "0")
         End If
 
         strResult = subPaymentCollection(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode, strFiltersetPC)
-        ws = strResult.Split("^")
-        strItemCount = ws(0)
-        strAmount = ws(1)
+        strParts = strResult.Split("^")
+        strItemCount = strParts(0)
+        strAmount = strParts(1)
         dtDashboard.Rows.Add("paymentcollection", "", strItemCount, strAmount, "0")
 
         strResult = subDebtAgingSummary(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode)
-        ws = strResult.Split("^")
-        strItemCount = ws(0)
-        strAmount = ws(1)
+        strParts = strResult.Split("^")
+        strItemCount = strParts(0)
+        strAmount = strParts(1)
         dtDashboard.Rows.Add("debtagingsummary", "", strItemCount, strAmount, "0")
 
         strResult = subTenancyStatus(strServerName, strServer, strDatabase, strFiltersetTS, strdeptcode)
-        ws = strResult.Split("^")
-        strItemCount = ws(0)
-        strAmount = ws(1)
+        strParts = strResult.Split("^")
+        strItemCount = strParts(0)
+        strAmount = strParts(1)
         dtDashboard.Rows.Add("tenancystatus", "", strItemCount, strAmount, "0")
 
         strResult = subSalesInvoice(strServerName, strServer, strDatabase, strproductseries, strdeptcode, strcompcode, strFiltersetSI)
-        ws = strResult.Split("^")
-        strItemCount = ws(0)
-        strAmount = ws(1)
+        strParts = strResult.Split("^")
+        strItemCount = strParts(0)
+        strAmount = strParts(1)
         dtDashboard.Rows.Add("salesinvoice", "", strItemCount, strAmount, "0")
 
         Return dtDashboard
